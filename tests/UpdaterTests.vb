@@ -17,11 +17,17 @@ Public Class UpdaterTests
 
     Private Property Status As String
         Get
-            Return File.ReadAllText(Path.Combine(folder, "Dravavik.Cloud.Service.status"))
+            Return File.ReadAllText(StatusFile)
         End Get
         Set(value As String)
-            File.WriteAllText(Path.Combine(folder, "Dravavik.Cloud.Service.status"), value)
+            File.WriteAllText(StatusFile, value)
         End Set
+    End Property
+
+    Private ReadOnly Property StatusFile As String
+        Get
+            Return Path.Combine(folder, "Dravavik.Cloud.Service.status")
+        End Get
     End Property
 
     Private ReadOnly Property LogFile As String
@@ -88,7 +94,7 @@ Public Class UpdaterTests
         File.WriteAllText(LogFile, New String("#"c, 5120001))
         Assert.DoesNotContain("#", Run())
 
-        File.Delete(Path.Combine(folder, "Dravavik.Cloud.Service.status"))
+        File.Delete(StatusFile)
         Assert.Matches("Exception in isServiceRunning\.\.\r?\nStacktrace:", Run())
     End Sub
 End Class
