@@ -53,9 +53,11 @@ Public Class UpdaterTests
         Return msi
     End Function
 
-    <Fact>
-    Public Sub UpdateStopsTheServiceInstallsThePackageAndStartsTheServiceAgain()
-        Status = "Running"
+    <Theory>
+    <InlineData("Running")>
+    <InlineData("Stopped")>
+    Public Sub UpdateStopsTheServiceInstallsThePackageAndStartsTheServiceAgain(before As String)
+        Status = before
         Dim log = Run(Package(&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1, 0))
         Dim at = 0
         For Each line In {"Stopping services...", "Executing passed MSI...", "MSI install Return Code=Success", "Starting Services.."}

@@ -1,6 +1,7 @@
 ' Stand-in for Windows' service manager, used off Windows in place of System.ServiceProcess.
 ' Each service's status is one word, a ServiceControllerStatus name, in "<service name>.status"
-' in the program's own folder; a service with no such file is not installed.
+' in the program's own folder; a service with no such file is not installed. As on Windows,
+' stopping a service that is already stopped throws.
 Namespace System.ServiceProcess
 
     Public Enum ServiceControllerStatus
@@ -11,6 +12,8 @@ Namespace System.ServiceProcess
     End Enum
 
     Public Class ServiceController
+        Implements IDisposable
+
         Private ReadOnly statusFile As String
 
         Public Sub New(serviceName As String)
@@ -28,13 +31,16 @@ Namespace System.ServiceProcess
         End Sub
 
         Public Sub [Stop]()
+            If Status = ServiceControllerStatus.Stopped Then
+                Throw New InvalidOperationException("The service has not been started.")
+            End If
             IO.File.WriteAllText(Installed(), ServiceControllerStatus.Stopped.ToString())
         End Sub
 
         Public Sub Refresh()
         End Sub
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Private Function Installed() As String
