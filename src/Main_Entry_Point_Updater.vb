@@ -229,14 +229,15 @@ Module Main_Entry_Point_Updater
 
     Private Function isServiceRunning() As Boolean
         Try
-            Dim ctl As ServiceProcess.ServiceController =
+            Using ctl As ServiceProcess.ServiceController =
                 New ServiceProcess.ServiceController("Dravavik.Cloud.Service")
-            If Not ctl Is Nothing Then
-                If ctl.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
-                    Return False
+                If Not ctl Is Nothing Then
+                    If ctl.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
+                        Return False
+                    End If
+                    Return True
                 End If
-                Return True
-            End If
+            End Using
         Catch ex As Exception
             WriteLog("Exception in isServiceRunning..", ex)
         End Try
@@ -246,36 +247,37 @@ Module Main_Entry_Point_Updater
 
     Private Sub startservice()
         Try
-            Dim ctl As ServiceProcess.ServiceController =
+            Using ctl As ServiceProcess.ServiceController =
                 New ServiceProcess.ServiceController("Dravavik.Cloud.Service")
-            If Not ctl Is Nothing Then
-                WriteLog("StartService.")
-                ctl.Start()
-                Dim isTimeOut As Boolean = False
-                Dim timeoutWatch As Stopwatch = New Stopwatch()
-                timeoutWatch.Start()
+                If Not ctl Is Nothing Then
+                    WriteLog("StartService.")
+                    ctl.Start()
+                    Dim isTimeOut As Boolean = False
+                    Dim timeoutWatch As Stopwatch = New Stopwatch()
+                    timeoutWatch.Start()
 
-                While Not ServiceProcess.ServiceControllerStatus.Running = ctl.Status And Not isTimeOut = True
-                    Application.DoEvents()
-                    Threading.Thread.Sleep(1)
-                    ctl.Refresh()
+                    While Not ServiceProcess.ServiceControllerStatus.Running = ctl.Status And Not isTimeOut = True
+                        Application.DoEvents()
+                        Threading.Thread.Sleep(1)
+                        ctl.Refresh()
 
-                    If timeoutWatch.ElapsedMilliseconds > 10000 Then
-                        isTimeOut = True
+                        If timeoutWatch.ElapsedMilliseconds > 10000 Then
+                            isTimeOut = True
+                        End If
+                        If Not ctl.Status = ServiceProcess.ServiceControllerStatus.StartPending Then
+                            Try
+                                ctl.Start()
+                            Catch
+                            End Try
+                        End If
+                    End While
+                    timeoutWatch.Stop()
+
+                    If isTimeOut = True Then
+                        WriteLog("Timeout waiting for service to start...")
                     End If
-                    If Not ctl.Status = ServiceProcess.ServiceControllerStatus.StartPending Then
-                        Try
-                            ctl.Start()
-                        Catch
-                        End Try
-                    End If
-                End While
-                timeoutWatch.Stop()
-
-                If isTimeOut = True Then
-                    WriteLog("Timeout waiting for service to start...")
                 End If
-            End If
+            End Using
         Catch ex As Exception
             WriteLog("Exception in StartService...", ex)
         End Try
@@ -286,8 +288,11 @@ Module Main_Entry_Point_Updater
         Dim ctl As ServiceProcess.ServiceController =
             New ServiceProcess.ServiceController("Dravavik.Cloud.Service")
         If Not ctl Is Nothing Then
-            ctl.Stop()
-            ctl.Dispose()
+            Try
+                If Not ctl.Status = ServiceProcess.ServiceControllerStatus.Stopped Then ctl.Stop()
+            Finally
+                ctl.Dispose()
+            End Try
         End If
     End Sub
 
