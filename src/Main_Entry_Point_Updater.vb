@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports System.Threading
 
 Module Main_Entry_Point_Updater
     <DllImport("msi.dll", SetLastError:=True)>
