@@ -170,9 +170,7 @@ Module Main_Entry_Point_Updater
             Sleep(5, 15)
 
             WriteLog("Executing passed MSI...")
-            Dim msiInstallReturnCode As MsiError = MsiError.NoError
-
-            msiInstallReturnCode = MsiInstallProduct(packagepath, "")
+            Dim msiInstallReturnCode As MsiError = MsiInstallProduct(packagepath, "")
 
             WriteLog("MSI install Return Code=" & msiInstallReturnCode.ToString)
         Catch ex As Exception
